@@ -111,22 +111,23 @@ int hidConnect(int hwnd)
     return 1;
 }
 
-int hidGetVendorID(int h)
+static int device_id(int h, int product)
 {
     pthread_mutex_lock(&lock);
     struct device *d = find(h, 0);
-    int id = d ? d->vendor : 0;
+    int id = !d ? 0 : product ? d->product : d->vendor;
     pthread_mutex_unlock(&lock);
     return id;
 }
 
+int hidGetVendorID(int h)
+{
+    return device_id(h, 0);
+}
+
 int hidGetProductID(int h)
 {
-    pthread_mutex_lock(&lock);
-    struct device *d = find(h, 0);
-    int id = d ? d->product : 0;
-    pthread_mutex_unlock(&lock);
-    return id;
+    return device_id(h, 1);
 }
 
 void hidSetReadNotify(int h, int on)
