@@ -12,7 +12,6 @@ namespace FSUIPC
 {
     public enum FSUIPCError
     {
-        FSUIPC_ERR_OK,
         FSUIPC_ERR_OPEN,
         FSUIPC_ERR_SENDMSG
     }
@@ -29,19 +28,19 @@ namespace FSUIPC
 
     public class Offset<T>
     {
+        readonly int address;
+
         public Offset(int address)
         {
-            Address = address;
+            this.address = address;
             FSUIPCConnection.Declare(this);
         }
-
-        public int Address { get; private set; }
 
         public T Value { get; set; }
 
         public override string ToString()
         {
-            return string.Format("0x{0:X4}={1}", Address, Value);
+            return string.Format("0x{0:X4}={1}", address, Value);
         }
     }
 

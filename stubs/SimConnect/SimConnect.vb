@@ -6,7 +6,6 @@
 Namespace Microsoft.FlightSimulator.SimConnect
 
   Public Enum SIMCONNECT_EVENT_FLAG As UInteger
-    [DEFAULT] = 0
     GROUPID_IS_PRIORITY = &H10
   End Enum
 
