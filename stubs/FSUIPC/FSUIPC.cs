@@ -4,7 +4,6 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.Linq;
 using System.Net.Sockets;
 using System.Text;
 
@@ -70,7 +69,7 @@ namespace FSUIPC
         public static void Process()
         {
             string line;
-            lock (offsets) line = string.Join(" ", offsets.Select(o => o.ToString())) + "\n";
+            lock (offsets) line = string.Join(" ", offsets) + "\n";
             try
             {
                 // A listener that has gone reads as readable with nothing to read.
