@@ -44,7 +44,7 @@ public sealed class FMain500FS9Tests : IDisposable
 
     public void Dispose()
     {
-        if (form != null && !form.IsDisposed) form.Invoke((Action)form.Close);
+        if (form != null && !form.IsDisposed) form.BeginInvoke((Action)form.Close);
         simClient?.Close();
         sim.Stop();
         File.Delete(panel);
@@ -67,7 +67,7 @@ public sealed class FMain500FS9Tests : IDisposable
         ui.SetApartmentState(ApartmentState.STA);
         ui.IsBackground = true;
         ui.Start();
-        created.WaitOne();
+        Assert.True(created.WaitOne(Timeout));
     }
 
     void Answer(Func<string, string> answer)

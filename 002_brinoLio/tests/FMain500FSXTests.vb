@@ -26,7 +26,7 @@ Public NotInheritable Class FMain500FSXTests
   End Sub
 
   Public Sub Dispose() Implements IDisposable.Dispose
-    If Form IsNot Nothing AndAlso Not Form.IsDisposed Then Form.Invoke(New Action(AddressOf Form.Close))
+    If Form IsNot Nothing AndAlso Not Form.IsDisposed Then Form.BeginInvoke(New Action(AddressOf Form.Close))
     If SimClient IsNot Nothing Then SimClient.Close()
     Sim.Stop()
     File.Delete(PanelFile)
@@ -48,7 +48,7 @@ Public NotInheritable Class FMain500FSXTests
     UI.SetApartmentState(ApartmentState.STA)
     UI.IsBackground = True
     UI.Start()
-    Created.WaitOne()
+    Assert.True(Created.WaitOne(Timeout))
   End Sub
 
   ' Opens the window with FSX listening, and waits for its open.
