@@ -95,14 +95,13 @@ int hidConnect(int hwnd)
     FILE *file = name ? fopen(name, "r") : NULL;
     struct panel *p;
     pthread_t thread;
+    if (dpy)
+        XCloseDisplay(dpy);
     if (!dpy || !file) {
-        if (dpy)
-            XCloseDisplay(dpy);
         if (file)
             fclose(file);
         return 0;
     }
-    XCloseDisplay(dpy);
     p = malloc(sizeof *p);
     p->hwnd = hwnd;
     p->file = file;
