@@ -111,8 +111,8 @@ namespace BraviVex
 
             // The two offsets are declared once, here. Every Process call then carries their
             // current values to the simulator.
-            Commande = new FSUIPC.Offset<int>(0x3130);
-            Param = new FSUIPC.Offset<int>(0x3134);
+            Commande = new FSUIPC.Offset<int>(0x3110);
+            Param = new FSUIPC.Offset<int>(0x3114);
 
             S1Locked = false;
             S2Locked = false;

@@ -109,7 +109,7 @@ public sealed class FMain500FS9Tests : IDisposable
         Panel("read 1 " + firstReport);
     }
 
-    // The next commands FS9 receives at offset 0x3130.
+    // The next commands FS9 receives at offset 0x3110.
     int[] Sent(int count)
     {
         if (simLines == null)
@@ -121,7 +121,7 @@ public sealed class FMain500FS9Tests : IDisposable
             simLines = new StreamReader(simClient.GetStream());
         }
         return Enumerable.Range(0, count)
-            .Select(i => int.Parse(simLines.ReadLine().Split(' ').Last(o => o.StartsWith("0x3130=")).Substring(7)))
+            .Select(i => int.Parse(simLines.ReadLine().Split(' ').Last(o => o.StartsWith("0x3110=")).Substring(7)))
             .ToArray();
     }
 

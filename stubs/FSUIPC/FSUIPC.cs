@@ -1,6 +1,6 @@
 // Stand-in for the FSUIPC client library, with FS9 behind it. The simulator is any TCP listener
 // at the setting FS9_SIM (host:port, default 127.0.0.1:5009). Each Process sends it one line with
-// every declared offset's current value in declaration order, like "0x3130=66616 0x3134=0".
+// every declared offset's current value in declaration order, like "0x3110=66616 0x3114=0".
 using System;
 using System.Collections.Generic;
 using System.IO;
