@@ -293,9 +293,10 @@ namespace BraviVex
             {
                 ProjectData.SetProjectError(ex);
                 FSUIPC.FSUIPCException fsuERR = ex;
-                // Only a failed send to the simulator closes the program. Any other FSUIPC error
-                // is cleared, and that command is lost without notice.
-                if (fsuERR.FSUIPCErrorCode == FSUIPC.FSUIPCError.FSUIPC_ERR_SENDMSG)
+                // Only a failed send to the simulator closes the program, once: later sends of the
+                // same report find the form closed. Any other FSUIPC error is cleared, and that
+                // command is lost without notice.
+                if (fsuERR.FSUIPCErrorCode == FSUIPC.FSUIPCError.FSUIPC_ERR_SENDMSG && !this.IsDisposed)
                 {
                     Interaction.MsgBox("Connection with Flight Simulator lost !\r\n" + "This program is about to close.\n\r" + "If FS is still running, please save your flight and\r\nrestart FS and PRIVARA500FS9", MsgBoxStyle.Exclamation, "Warning");
                     this.Close();
