@@ -358,9 +358,10 @@ namespace BraviVex
              {
                     this.LabelPRIVARAGps.Text="BraviVex : not connected";
                     // Read notifications are turned off for the device that was removed.
-                    // FirstConnexion is not reset, so after replugging, the knobs are compared
-                    // with the last stored positions.
+                    // FirstConnexion is set again, so the first report after replugging seeds
+                    // the knob positions anew.
                     HIDInterface.hidSetReadNotify((int) DeviceHandle, false);
+                    FirstConnexion = true;
              }
         }
 

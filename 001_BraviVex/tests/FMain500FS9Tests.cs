@@ -157,7 +157,8 @@ public sealed class FMain500FS9Tests : IDisposable
         Panel("unplug 1");
         WaitFor(() => Status("LabelPRIVARAGps").Text == "BraviVex : not connected");
         Panel("read 1 0 2 0 0 0 0");
-        Plug("0 1 0 0 0 0");
+        Plug();
+        Panel("read 1 0 1 0 0 0 0");
         Assert.Equal(new[] { 66616, 66622, 66608 }, Sent(3));
         Assert.Equal(new[] { "PRIVARA500 : connected", "BraviVex : not connected", "PRIVARA500 : connected" }, gpsStatus);
     }

@@ -111,6 +111,8 @@ Public Class FMain500FSX
     If (HIDInterface.hidGetVendorID(DeviceHandle) = &HD59 And HIDInterface.hidGetProductID(DeviceHandle) = &H141) Then
       LabelPRIVARAGps.Text = "BraviVex : not connected"
       HIDInterface.hidSetReadNotify(DeviceHandle, False)
+      ' The first report after plugging in again seeds the knob counters anew.
+      FirstConnexion = True
     End If
   End Sub
 

@@ -129,7 +129,8 @@ Public NotInheritable Class FMain500FSXTests
     Panel("unplug 1")
     WaitFor(Function() Status("LabelPRIVARAGps").Text = "BraviVex : not connected")
     Panel("read 1 0 2 0 0 0 0")
-    Plug("0 1 0 0 0 0")
+    Plug()
+    Panel("read 1 0 1 0 0 0 0")
     Assert.Equal({"GPS_ZOOMOUT_BUTTON 0"}, Sent(1))
     Assert.Equal({"PRIVARA500 : connected", "BraviVex : not connected", "PRIVARA500 : connected"}, GpsStatus)
   End Sub
