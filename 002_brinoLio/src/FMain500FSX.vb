@@ -99,7 +99,8 @@ Public Class FMain500FSX
       ' The first report after start only records the knob counters, so their starting positions
       ' are not sent as turns. Buttons held down in that first report are not sent either.
       If (FirstConnexion = False) Then
-        ProcessEntry(Entry)
+        ' Reports that arrive before SimConnect opens, as during the retry box, are not sent.
+        If (Not Fsx_SimConnect Is Nothing) Then ProcessEntry(Entry)
       Else
         FirstConnexion = False
         zrGroup = Entry(5)
@@ -335,13 +336,15 @@ Public Class FMain500FSX
 
 #Region " GESTION FSX "
   Sub Init_Fsx()
-    ' Retries until SimConnect opens. DoEvents keeps the window responsive between attempts.
+    ' Retries until SimConnect opens or the user cancels. DoEvents keeps the window responsive
+    ' between attempts.
     While Fsx_SimConnect Is Nothing
       Try
         Fsx_SimConnect = New SimConnect("PRIVARA500", Me.Handle, WM_USER_SIMCONNECT, Nothing, 0)
       Catch ex As Exception
         If MsgBox("Flight Simulator X not found!" + vbLf + vbLf & "Please, start the sim and click on Retry to go on," + vbLf + vbLf + "or click on Cancel to close GPS500FSX.", MsgBoxStyle.RetryCancel + MsgBoxStyle.Exclamation) = MsgBoxResult.Cancel Then
           Me.Close()
+          Exit Sub
         End If
         Application.DoEvents()
         Continue While

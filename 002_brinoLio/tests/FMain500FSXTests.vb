@@ -14,6 +14,7 @@ Public NotInheritable Class FMain500FSXTests
   Private SimClient As TcpClient
   Private SimLines As StreamReader
   Private Form As FMain500FSX
+  Private UI As Thread
 
   Public Sub New()
     Dim Free As New TcpListener(IPAddress.Loopback, 0)
@@ -35,7 +36,7 @@ Public NotInheritable Class FMain500FSXTests
   ' Opens the window; each message box is answered with the button that Answer gives for its text.
   Private Sub Start(ByVal Answer As Func(Of String, String))
     Dim Created As New ManualResetEvent(False)
-    Dim UI As New Thread(
+    UI = New Thread(
       Sub()
         Dim Timer As New System.Windows.Forms.Timer With {.Interval = 100}
         AddHandler Timer.Tick, Sub(s, e) AnswerBoxes(Answer)
@@ -182,6 +183,26 @@ Public NotInheritable Class FMain500FSXTests
     Dim Window As IntPtr = Form.Invoke(New Func(Of IntPtr)(Function() Form.Handle))
     Assert.True(PostMessageA(Window, RegisterWindowMessageA("Stop_Message"), IntPtr.Zero, IntPtr.Zero))
     WaitFor(Function() Form.IsDisposed)
+  End Sub
+
+  <Fact>
+  Public Sub PanelPressedBeforeFsxListens_IsDropped_AndStartGoesOn()
+    Sim.Stop()
+    Panel("plug 1 d59 141", "read 1 0 0 0 0 0 0", "read 1 0 1 0 0 0 0", "unplug 1")
+    Start(Function(Text)
+            If Status("LabelPRIVARAGps").Text = "BraviVex : not connected" Then Sim.Start()
+            Return "Retry"
+          End Function)
+    WaitFor(Function() Status("LabelFSX").Text = "FSX: Connected")
+  End Sub
+
+  ' In this test's process no process is named USBFSXTRC500, so Cancel only closes the window.
+  <Fact>
+  Public Sub CancelAtStart_ClosesTheWindowOnce_WhenNoProcessIsKilled()
+    Sim.Stop()
+    Start(Function(Text) "Cancel")
+    Assert.True(UI.Join(Timeout))
+    Assert.Equal(1, Boxes.Count)
   End Sub
 
   ' Run as a user runs it: Cancel on the Retry/Cancel box closes the window, and closing kills
