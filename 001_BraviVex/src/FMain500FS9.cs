@@ -264,17 +264,13 @@ namespace BraviVex
 
                     FS9ConnectionFailure = false;
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex);
-                    Exception exception = ex;
                     if (Interaction.MsgBox("Please, check if Flight Simulator is running.\n\r" + "If FS is running, please check if FSUIPC is properly installed before trying to connect again.\n\r" + "Click on Retry to go on, or Cancel to close PRIVARA500FS9", MsgBoxStyle.Critical | MsgBoxStyle.YesNo | MsgBoxStyle.OkCancel, null) == MsgBoxResult.Cancel)
                     {
                         this.Close();
                         FS9ConnectionFailure = false;
                     }
-                     
-                    ProjectData.ClearProjectError();
                 }
             }
         }
@@ -291,19 +287,14 @@ namespace BraviVex
             }
             catch (FSUIPC.FSUIPCException ex)
             {
-                ProjectData.SetProjectError(ex);
-                FSUIPC.FSUIPCException fsuERR = ex;
                 // Only a failed send to the simulator closes the program, once: later sends of the
                 // same report find the form closed. Any other FSUIPC error is cleared, and that
                 // command is lost without notice.
-                if (fsuERR.FSUIPCErrorCode == FSUIPC.FSUIPCError.FSUIPC_ERR_SENDMSG && !this.IsDisposed)
+                if (ex.FSUIPCErrorCode == FSUIPC.FSUIPCError.FSUIPC_ERR_SENDMSG && !this.IsDisposed)
                 {
                     Interaction.MsgBox("Connection with Flight Simulator lost !\r\n" + "This program is about to close.\n\r" + "If FS is still running, please save your flight and\r\nrestart FS and PRIVARA500FS9", MsgBoxStyle.Exclamation, "Warning");
                     this.Close();
                 }
-                
-                ProjectData.ClearProjectError();
-
             }
 
         }
@@ -360,7 +351,7 @@ namespace BraviVex
                     // Read notifications are turned off for the device that was removed.
                     // FirstConnexion is set again, so the first report after replugging seeds
                     // the knob positions anew.
-                    HIDInterface.hidSetReadNotify((int) DeviceHandle, false);
+                    HIDInterface.hidSetReadNotify(DeviceHandle, false);
                     FirstConnexion = true;
              }
         }
