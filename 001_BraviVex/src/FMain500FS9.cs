@@ -1,8 +1,6 @@
 using System;
 using System.ComponentModel;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.ApplicationServices;
-using Microsoft.VisualBasic.CompilerServices;
 using System.Windows.Forms;
 using System.Runtime.InteropServices;
 
@@ -40,7 +38,7 @@ namespace BraviVex
         private System.Windows.Forms.Label _Label1;
         
         // the value returned by the call RegisterWindowMessage("Stop_Message")
-        private object WM_STOP_APPLICATION;
+        private uint WM_STOP_APPLICATION;
         
         private FMain500FS9.OnGaugePluggedEventHandler OnGaugePluggedEvent;
 
@@ -221,10 +219,8 @@ namespace BraviVex
                 return;
             }
 
-            // WM_STOP_APPLICATION is held as an object, so the comparison goes through the
-            // late-bound VB operator rather than ==. The stop message still reaches the base
-            // procedure after Close is requested.
-            if (Microsoft.VisualBasic.CompilerServices.Operators.ConditionalCompareObjectEqual(m.Msg, WM_STOP_APPLICATION, false))
+            // The stop message still reaches the base procedure after Close is requested.
+            if (m.Msg == WM_STOP_APPLICATION)
             {
                 this.Close();
             }
@@ -677,7 +673,7 @@ namespace BraviVex
             // killed, whichever window or user started it.
             foreach (System.Diagnostics.Process zrProc in System.Diagnostics.Process.GetProcesses())
             {
-                if (Microsoft.VisualBasic.CompilerServices.Operators.CompareString(zrProc.ProcessName, "USBFSUIPCTRC500", false) == 0)
+                if (zrProc.ProcessName == "USBFSUIPCTRC500")
                 {
                     zrProc.Kill();
                 }
