@@ -90,11 +90,11 @@ namespace BraviVex
         {
             // Handlers are attached before InitializeComponent. Load, and with it the HID and
             // simulator connection, runs only after the form is created.
-            Load += new System.EventHandler(Form1_Load);
-            OnGaugePlugged += new FMain500FS9.OnGaugePluggedEventHandler(Form1_OnGaugePlugged);
-            OnGaugeRead += new FMain500FS9.OnGaugeReadEventHandler(Form1_OnGaugeRead);
-            OnGaugeUnPlugged += new FMain500FS9.OnGaugeUnPluggedEventHandler(Form1_OnGaugeUnPlugged);
-            FormClosing += new System.Windows.Forms.FormClosingEventHandler(Form1_FormClosing);
+            Load += new System.EventHandler(FMain500FS9_Load);
+            OnGaugePlugged += new FMain500FS9.OnGaugePluggedEventHandler(FMain500FS9_OnGaugePlugged);
+            OnGaugeRead += new FMain500FS9.OnGaugeReadEventHandler(FMain500FS9_OnGaugeRead);
+            OnGaugeUnPlugged += new FMain500FS9.OnGaugeUnPluggedEventHandler(FMain500FS9_OnGaugeUnPlugged);
+            FormClosing += new System.Windows.Forms.FormClosingEventHandler(FMain500FS9_FormClosing);
 
             string StopMessage = "Stop_Message";
 
@@ -103,8 +103,7 @@ namespace BraviVex
             // closes it.
             WM_STOP_APPLICATION = FMain500FS9.RegisterWindowmessage(ref StopMessage);
 
-            // This buffer is not read by the shown methods. Each report uses its own fresh array
-            // instead.
+            // This buffer is not read. Each report uses its own fresh array instead.
             zrBuffer = new byte[6];
 
             // The two offsets are declared once, here. Every Process call then carries their
@@ -227,7 +226,7 @@ namespace BraviVex
             base.DefWndProc(ref m);
         }
 
-        private void Form1_Load(object sender, System.EventArgs e)
+        private void FMain500FS9_Load(object sender, System.EventArgs e)
         {
             // If the HID cache cannot attach to this window, a message is shown, but start-up
             // still goes on to connect to the simulator.
@@ -297,7 +296,7 @@ namespace BraviVex
         // Vendors / Products.
         // PRIVARA500 0x0D59/0x0141  
 
-        private void Form1_OnGaugePlugged(int DeviceHandle)
+        private void FMain500FS9_OnGaugePlugged(int DeviceHandle)
         {
             // Only the panel with vendor 0x0D59 and product 0x0141 is accepted. Any other HID
             // device that is plugged in is ignored.
@@ -311,7 +310,7 @@ namespace BraviVex
             }
         }
 
-        private void Form1_OnGaugeRead(int DeviceHandle)
+        private void FMain500FS9_OnGaugeRead(int DeviceHandle)
         {
             byte[] zrData = new byte[6];
             // PRIVARA GPS 500
@@ -338,7 +337,7 @@ namespace BraviVex
             }
         }
 
-        private void Form1_OnGaugeUnPlugged(int DeviceHandle)
+        private void FMain500FS9_OnGaugeUnPlugged(int DeviceHandle)
         {
             //' PRIVARA GPS 500
              if ((HIDInterface.hidGetVendorID(DeviceHandle) == 0x0D59) && (HIDInterface.hidGetProductID(DeviceHandle) == 0x141))
@@ -667,7 +666,7 @@ namespace BraviVex
         
         public delegate void OnGaugeReadEventHandler(int DeviceHandle);
 
-        private void Form1_FormClosing(object sender, System.Windows.Forms.FormClosingEventArgs e)
+        private void FMain500FS9_FormClosing(object sender, System.Windows.Forms.FormClosingEventArgs e)
         {
             // This matches by exact, case-sensitive process name. Every process with that name is
             // killed, whichever window or user started it.
